@@ -58,7 +58,7 @@ Namespace Services
                     ' A missing workbook is reported as WorkbookNotFound rather than returning an
                     ' empty DTO.
                     If workbook Is Nothing Then
-                        Throw New ServiceException(ExportError.WorkbookNotFound, "Workbook not found.")
+                        Throw New ServiceException(IWorkbookService.Error.WorkbookNotFound, "Workbook not found.")
                     End If
                     ' The DTO is filled inside the transaction, while the loaded entity is still
                     ' current.
@@ -82,7 +82,7 @@ Namespace Services
                 Using coreTransaction As New CoreTransaction
                     template = PluginFile.Load(pluginID, "template", fileType)
                     If template Is Nothing Then
-                        Throw New ServiceException(ExportError.TemplateNotFound, "Template not found.")
+                        Throw New ServiceException(IWorkbookService.Error.TemplateNotFound, "Template not found.")
                     End If
                     Dim tempDir As String = Path.Combine(ImpexServer.GetWorkDirectory(5), "Templates")
                     ' Each call writes to a fresh GUID-named file, so concurrent requests for the

@@ -316,7 +316,7 @@ Namespace Services
             ' Error mode stops processing by throwing, and Warn records a message and continues.
             ' Any other mode drops the problem silently.
             Select Case mc.Column.ErrorMode
-                Case Mapping.ErrorMode.Error : Me.WorksheetError(mc, col, cell, msg, args)
+                Case Mapping.ErrorMode.Fail : Me.WorksheetError(mc, col, cell, msg, args)
                 Case Mapping.ErrorMode.Warn : Me.WorksheetWarning(mc, col, cell, msg, args)
             End Select
         End Sub

@@ -24,10 +24,10 @@ Namespace Manage
     End Enum
 
     <OperationContract>
-    Function ExportMappings(req As ExportRequest) As ServiceResponse(Of ExportDTO)
+    Function ExportMappings(req As ExportRequest) As ServiceResponse(Of ExportResponse)
 
     <OperationContract>
-    Function ExportTemplates(req As ExportRequest) As ServiceResponse(Of ExportDTO)
+    Function ExportTemplates(req As ExportRequest) As ServiceResponse(Of ExportResponse)
 
     <OperationContract>
     Function ImportMappings(req As PackageDTO) As ServiceResponse(Of TaskDTO)

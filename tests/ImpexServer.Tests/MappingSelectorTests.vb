@@ -1,3 +1,5 @@
+Imports ProspectDirector.Core.Plugins
+
 ''' <summary>
 ''' MappingSelector over the plug-in's stored mappings: priority order, detection rules and the
 ''' errors when nothing can be selected.
@@ -6,6 +8,7 @@ Public Class MappingSelectorTests
 
     Public Sub New()
         LoadPlatform()
+        PluginFile.DeleteFiles(PluginID, "translation")
     End Sub
 
     Private Shared Sub Add(version As String, priority As String, rules As String)
@@ -42,7 +45,7 @@ Public Class MappingSelectorTests
         Assert.Null(New MappingSelector(PluginID).Select(wb))
         Assert.Equal("5", wb.Version)
 
-        LoadPlatform()
+        PluginFile.DeleteFiles(PluginID, "translation")
         Add("1", "priority=""1""", "<worksheet name=""Summary""><cell name=""A1"" value=""Quote"" /></worksheet>")
         Dim ex = Assert.Throws(Of MappingException)(Function() New MappingSelector(PluginID).Select(Reader()))
         Assert.Equal(Resources.SELECTOR_NO_MATCH, ex.Message)

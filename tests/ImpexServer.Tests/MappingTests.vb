@@ -36,7 +36,7 @@ Public Class MappingTests
                        "<column id=""Item""><cell name=""A1"" /></column></extension></worksheet>")
         map.InitImport()
         Dim ext = map.Worksheets.Single().Extensions.Single()
-        Assert.Equal(3, ext.MaxRows)
+        Assert.Equal(3, ext.MaxRows.Value)
         Assert.Null(ext.MaxCols)
     End Sub
 
@@ -106,10 +106,10 @@ Public Class MappingTests
                             "<column id=""Zero""><override depth=""0"" /></column>" &
                             "<column id=""Mode""><override on-error=""ignore"" /></column>" &
                             "<column id=""Moved""><override col=""Other"" /></column></extension>")
-        Assert.Equal(2, ovr.GetOverride("ACC", "NAME").Depth)
+        Assert.Equal(2, ovr.GetOverride("ACC", "NAME").Depth.Value)
         Assert.Null(ovr.GetOverride("Acc", "Same"))
         Assert.Null(ovr.GetOverride("Acc", "Zero"))
-        Assert.Equal(Mapping.ErrorMode.Ignore, ovr.GetOverride("acc", "mode").ErrorMode)
+        Assert.Equal(Mapping.ErrorMode.Ignore, ovr.GetOverride("acc", "mode").ErrorMode.Value)
         Assert.Equal("Other", ovr.GetOverride("Acc", "Moved").ColID)
         Assert.Equal(3, ovr.Count)
     End Sub
@@ -124,7 +124,7 @@ Public Class MappingTests
     Public Sub Schemas_PassValidDocuments_AndReportTheLineOfABrokenOne()
         Dim valid = XDocument.Parse(File.ReadAllText(Path.Combine(DataDir, "mappings", "budget.xml")), LoadOptions.SetLineInfo)
         Assert.Empty(Problems(Sub(h) SchemaValidator.ValidateMapping(valid, h)))
-        Dim broken = XDocument.Parse("<mapping format=""1"">" & vbLf & "<workbook type=""B"" />" & vbLf &
+        Dim broken = XDocument.Parse("<mapping format=""1"">" & vbLf & "<workbook type=""B"" version=""1"" />" & vbLf &
                                      "<worksheet name=""S""><extension id=""E"" max-rows=""many"" /></worksheet></mapping>", LoadOptions.SetLineInfo)
         Assert.Equal(3, Problems(Sub(h) SchemaValidator.ValidateMapping(broken, h)).Single().LineNumber)
 

@@ -46,7 +46,7 @@ Friend Module Fixture
     Friend Function MakeWorkbook(cells As Dictionary(Of String, Object),
                                  Optional names As Dictionary(Of String, String) = Nothing,
                                  Optional ext As String = ".xlsx") As String
-        Dim book As New XSSFWorkbook()
+        Dim book As IWorkbook = If(ext = ".xls", New NPOI.HSSF.UserModel.HSSFWorkbook(), New XSSFWorkbook())
         For Each pair In cells
             Dim parts = pair.Key.Split("!"c)
             Dim sheet = If(book.GetSheet(parts(0)), book.CreateSheet(parts(0)))

@@ -33,7 +33,7 @@ Public Class ImportTests
         Return New ExtensionDAL(entity).GetDAO(ext).GetObject(ext.Columns.Single(Function(c) c.CustomId = column).Id, False)
     End Function
 
-    Private Shared Sub UseMapping(worksheet As String)
+    Friend Shared Sub UseMapping(worksheet As String)
         PluginFile.DeleteFiles(PluginID, "translation")
         AddMapping($"<mapping><workbook type=""Budget"" version=""1"" /><worksheet name=""Summary"">{worksheet}</worksheet></mapping>")
     End Sub

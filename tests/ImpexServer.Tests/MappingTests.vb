@@ -121,18 +121,18 @@ Public Class MappingTests
     End Function
 
     <Fact>
-    Public Sub Schemas_PassValidDocuments_AndReportTheLineOfABrokenOne()
+    Public Sub Validate_PassesValidDocuments_AndReportsTheLineOfABrokenOne()
         Dim valid = XDocument.Parse(File.ReadAllText(Path.Combine(DataDir, "mappings", "budget.xml")), LoadOptions.SetLineInfo)
-        Assert.Empty(Problems(Sub(h) SchemaValidator.ValidateMapping(valid, h)))
+        Assert.Empty(Problems(Sub(h) Call New Mapping(valid, "budget.xml").Validate(h)))
         Dim broken = XDocument.Parse("<mapping format=""1"">" & vbLf & "<workbook type=""B"" version=""1"" />" & vbLf &
                                      "<worksheet name=""S""><extension id=""E"" max-rows=""many"" /></worksheet></mapping>", LoadOptions.SetLineInfo)
-        Assert.Equal(3, Problems(Sub(h) SchemaValidator.ValidateMapping(broken, h)).Single().LineNumber)
+        Assert.Equal(3, Problems(Sub(h) Call New Mapping(broken, "broken.xml").Validate(h)).Single().LineNumber)
 
         Dim ovr = XDocument.Parse("<overrides format=""1""><extension id=""E""><column id=""C"">" &
                                   "<override ext=""F"" depth=""1"" on-error=""warn"" /></column></extension></overrides>", LoadOptions.SetLineInfo)
-        Assert.Empty(Problems(Sub(h) SchemaValidator.ValidateOverrides(ovr, h)))
+        Assert.Empty(Problems(Sub(h) Call New MappingOverrides(ovr).Validate(h)))
         Dim badOvr = XDocument.Parse("<overrides>" & vbLf & vbLf & "<extension id=""E""><column id=""C"" /></extension></overrides>", LoadOptions.SetLineInfo)
-        Assert.Equal(3, Problems(Sub(h) SchemaValidator.ValidateOverrides(badOvr, h)).Single().LineNumber)
+        Assert.Equal(3, Problems(Sub(h) Call New MappingOverrides(badOvr).Validate(h)).Single().LineNumber)
     End Sub
 
 End Class

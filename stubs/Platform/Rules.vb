@@ -6,16 +6,12 @@ Imports Jade.Data
 
 Namespace ProspectDirector.Core.Rules
 
+    ''' <summary>Names the entity that the rules run on; the constructor takes the caller and
+    ''' whether the entity is new or deleted, which these rules do not read.</summary>
     Public Class EntityContextArgs
-        Public ReadOnly Property Source As Object
-        Public ReadOnly Property IsNew As Boolean
-        Public ReadOnly Property IsDeleted As Boolean
         Public Property EntityID As Integer
 
         Public Sub New(source As Object, isNew As Boolean, isDeleted As Boolean)
-            Me.Source = source
-            Me.IsNew = isNew
-            Me.IsDeleted = isDeleted
         End Sub
     End Class
 

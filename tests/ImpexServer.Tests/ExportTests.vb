@@ -15,17 +15,10 @@ Public Class ExportTests
         LoadPlatform()
     End Sub
 
-    ''' <summary>Stores a Budget template: A1 "Budget", SizeCell naming B12, and the given cells.</summary>
+    ''' <summary>Makes a Budget workbook of the given cells the only template.</summary>
     Private Shared Sub UseTemplate(ext As String, ParamArray cells() As Object)
-        Dim values As New Dictionary(Of String, Object) From {{"Summary!A1", "Budget"}}
-        For i = 0 To cells.Length - 1 Step 2
-            values("Summary!" & CStr(cells(i))) = cells(i + 1)
-        Next
         PluginFile.DeleteFiles(PluginID, "template")
-        Dim file As New PluginFile(PluginID, "budget" & ext, "template", "Budget")
-        file.SetContent(IO.File.ReadAllBytes(MakeWorkbook(values, New Dictionary(Of String, String) From {{"SizeCell", "Summary!$B$12"}}, ext)))
-        file.SetMetadataXML(<metadata type="Budget" version="1"/>)
-        file.Persist()
+        AddTemplate("budget" & ext, "Budget", BudgetWorkbook(ext, cells))
     End Sub
 
     Private Function Export(Optional entity As Integer = 2, Optional fileType As String = "Budget") As TaskStatusDTO

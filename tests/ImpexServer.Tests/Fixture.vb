@@ -80,6 +80,26 @@ Friend Module Fixture
         Return path
     End Function
 
+    ''' <summary>
+    ''' Writes a workbook that the test mapping (data/mappings/budget.xml) detects: a Summary sheet with
+    ''' A1 "Budget", A2 "Approved" and SizeCell naming B12, then the given cell name / value pairs.
+    ''' </summary>
+    Friend Function BudgetWorkbook(ext As String, ParamArray cells() As Object) As String
+        Dim values As New Dictionary(Of String, Object) From {{"Summary!A1", "Budget"}, {"Summary!A2", "Approved"}}
+        For i = 0 To cells.Length - 1 Step 2
+            values("Summary!" & CStr(cells(i))) = cells(i + 1)
+        Next
+        Return MakeWorkbook(values, New Dictionary(Of String, String) From {{"SizeCell", "Summary!$B$12"}}, ext)
+    End Function
+
+    ''' <summary>Stores a workbook as the plug-in's template for a type.</summary>
+    Friend Sub AddTemplate(name As String, type As String, workbook As String)
+        Dim file As New PluginFile(PluginID, name, "template", type)
+        file.SetContent(IO.File.ReadAllBytes(workbook))
+        file.SetMetadataXML(<metadata type=<%= type %> version="1"/>)
+        file.Persist()
+    End Sub
+
     ''' <summary>Waits for a task and answers its final status.</summary>
     Friend Function Finish(task As TaskDTO) As TaskStatusDTO
         Return ServiceTask.Wait(task.ID)

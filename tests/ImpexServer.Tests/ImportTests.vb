@@ -18,12 +18,8 @@ Public Class ImportTests
 
     ''' <summary>Imports a Summary sheet of cell name / value pairs into entity 2 (Apollo).</summary>
     Friend Shared Function Import(setup As Action(Of ImportRequest), ParamArray cells() As Object) As TaskStatusDTO
-        Dim values As New Dictionary(Of String, Object) From {{"Summary!A1", "Budget"}, {"Summary!A2", "Approved"}}
-        For i = 0 To cells.Length - 1 Step 2
-            values("Summary!" & CStr(cells(i))) = cells(i + 1)
-        Next
         Dim req As New ImportRequest With {.EntityID = 2, .FileType = "Budget", .FileName = "budget.xlsx",
-            .FilePath = MakeWorkbook(values, New Dictionary(Of String, String) From {{"SizeCell", "Summary!$B$12"}})}
+            .FilePath = BudgetWorkbook(".xlsx", cells)}
         setup?.Invoke(req)
         Return Finish(New WorkbookServiceClient().ImportWorkbook(req).Data)
     End Function

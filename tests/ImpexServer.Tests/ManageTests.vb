@@ -16,13 +16,6 @@ Public Class ManageTests
         Plugin.Load("Impex").Enabled = False
     End Sub
 
-    Private Shared Sub AddTemplate(name As String, type As String)
-        Dim file As New PluginFile(PluginID, name, "template", type)
-        file.SetContent(IO.File.ReadAllBytes(MakeWorkbook(New Dictionary(Of String, Object) From {{"Summary!A1", type}})))
-        file.SetMetadataXML(<metadata type=<%= type %> version="1"/>)
-        file.Persist()
-    End Sub
-
     Private Shared Function Zip(ParamArray names() As String) As PackageDTO
         Dim path = IO.Path.Combine(WorkDir, Guid.NewGuid().ToString() & ".zip")
         Using archive = ZipFile.Open(path, ZipArchiveMode.Create)
@@ -43,8 +36,8 @@ Public Class ManageTests
         Assert.Equal({"budget.xml", "budget2.xml", "quote.xml"}, mappings.Select(Function(m) m.Name))
         Assert.Equal({"Budget 1 ann", "Budget 2 ann", "Quote 2 ann"}, mappings.Select(Function(m) $"{m.Type} {m.Version} {m.CreatedBy}"))
         Assert.Equal(#1/31/2026#.ToString("g"), mappings(0).CreatedDate)
-        AddTemplate("quote.xlsx", "Quote")
-        AddTemplate("budget.xlsx", "Budget")
+        AddTemplate("quote.xlsx", "Quote", BudgetWorkbook(".xlsx"))
+        AddTemplate("budget.xlsx", "Budget", BudgetWorkbook(".xlsx"))
         Dim templates = Client.Invoke(Function(s) s.ListTemplates()).Data
         Assert.Equal({"Budget", "Quote"}, templates.Select(Function(t) t.Type))
         Assert.Equal(PluginFile.Load(PluginID, "template", "Budget").Id, templates(0).ID)
@@ -64,7 +57,7 @@ Public Class ManageTests
         Using archive = ZipFile.OpenRead(all.FilePath)
             Assert.Equal({"budget.xml", "quote.xml"}, archive.Entries.Select(Function(e) e.Name).OrderBy(Function(n) n))
         End Using
-        AddTemplate("budget.xlsx", "Budget")
+        AddTemplate("budget.xlsx", "Budget", BudgetWorkbook(".xlsx"))
         Assert.Matches("^Templates-.*\.zip$", Client.Invoke(Function(s) s.ExportTemplates(New ExportRequest())).Data.FileName)
 
         Dim wording As New Dictionary(Of String, ISet(Of Guid)) From {

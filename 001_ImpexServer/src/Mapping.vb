@@ -378,11 +378,12 @@ Friend NotInheritable Class Mapping
             DefaultValue = e.@default
 
             ' The first listed value becomes NullValue. When the attribute is missing or blank,
-            ' both NullValue and NullValues stay Nothing.
+            ' both NullValue and NullValues stay Nothing. When it lists no value (only commas),
+            ' NullValue stays Nothing and NullValues is empty.
             If Not String.IsNullOrWhiteSpace(e.@null) Then
                 Dim src As String() = e.@null.Trim.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim values As New List(Of String)(src.Select(Function(x) x.Trim()))
-                NullValue = values.First()
+                NullValue = values.FirstOrDefault()
                 NullValues = New HashSet(Of String)(values, StringComparer.OrdinalIgnoreCase)
             End If
 

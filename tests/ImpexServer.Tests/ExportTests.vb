@@ -1,4 +1,5 @@
 Imports Impex.Services
+Imports Jade.Logging
 Imports Jade.Services
 Imports Jade.Services.Tasks
 Imports NPOI.SS.UserModel
@@ -57,12 +58,25 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub ExportWorkbook_FailsWithoutPermissionTemplateMappingOrOnAMappedFormula()
+    Public Sub ExportWorkbook_FailsWithoutPermissionTemplateMappingOrOnAMappedFormula_UnlessDebugging()
+        ImportTests.Import(Nothing, "B7", "Moon base")
         UseTemplate(".xlsx", "B4", "=1+1")
         Dim cases As New Dictionary(Of String, TaskStatusDTO) From {
             {Resources.EXPORT_DENIED, Export(entity:=4)},
             {Resources.EXPORT_NO_TEMPLATE, Export(fileType:="Quote")},
             {"Worksheet: Summary, Cell: B4", Export()}}
+        ' With debug output on, the formula is reported by the column's error mode (Warn), kept,
+        ' and the extension's other cells are still exported.
+        LogManager.DebugEnabled = True
+        Try
+            Dim status = Export()
+            Assert.False(status.Failed, Messages(status))
+            Assert.Contains("Worksheet: Summary, Cell: B4", Messages(status))
+            Assert.Equal("1+1", Cell(Sheet(status), "B4").CellFormula)
+            Assert.Equal("Moon base", Cell(Sheet(status), "B7")?.StringCellValue)
+        Finally
+            LogManager.DebugEnabled = False
+        End Try
         UseTemplate(".xlsx", "A1", "Quote")
         cases(Resources.SELECTOR_NO_MATCH) = Export()
         For Each pair In cases

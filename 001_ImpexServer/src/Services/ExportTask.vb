@@ -190,7 +190,7 @@ Namespace Services
                 If cell.IsFormula Then
                     If Me.Log.IsDebugEnabled Then
                         Me.OnError(mc, col, cell, My.Resources.EXPORT_CELL_FORMULA)
-                        Return
+                        Continue For
                     Else
                         WorksheetError(mc, col, cell, My.Resources.EXPORT_CELL_FORMULA)
                     End If

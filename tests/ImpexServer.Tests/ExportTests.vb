@@ -72,8 +72,9 @@ Public Class ExportTests
             Dim status = Export()
             Assert.False(status.Failed, Messages(status))
             Assert.Contains("Worksheet: Summary, Cell: B4", Messages(status))
-            Assert.Equal("1+1", Cell(Sheet(status), "B4").CellFormula)
-            Assert.Equal("Moon base", Cell(Sheet(status), "B7")?.StringCellValue)
+            Dim ws = Sheet(status)
+            Assert.Equal("1+1", Cell(ws, "B4").CellFormula)
+            Assert.Equal("Moon base", Cell(ws, "B7")?.StringCellValue)
         Finally
             LogManager.DebugEnabled = False
         End Try

@@ -302,14 +302,14 @@ Namespace Services
                 Return
             End If
             If Me.GetSelectedIDs(dao, col).Contains(item.ID) Then
-                ' The literal "{null}" means write the default or null value instead of text.
-                If mc.Column.TrueValue.Equals("{null}") Then
+                ' NULL_VALUE ("{null}") means write the default or null value instead of text.
+                If mc.Column.TrueValue.Equals(Mapping.Column.NULL_VALUE) Then
                     ExportNullValue(mc, cell)
                 Else
                     cell.PutValue(mc.Column.TrueValue)
                 End If
             Else
-                If mc.Column.FalseValue.Equals("{null}") Then
+                If mc.Column.FalseValue.Equals(Mapping.Column.NULL_VALUE) Then
                     ExportNullValue(mc, cell)
                 Else
                     cell.PutValue(mc.Column.FalseValue)

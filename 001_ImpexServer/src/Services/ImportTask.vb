@@ -581,15 +581,15 @@ Friend NotInheritable Class ImportTask
         Dim selectedItems = New HashSet(Of Integer)(GetSelectedIDs(dao, col))
 
         'Determine if the column has true/false values defined in terms of any, null, or the string value of the cell.
-        If mc.Column.TrueValues.Contains("{any}") Then
+        If mc.Column.TrueValues.Contains(Mapping.Column.ANY_VALUE) Then
             If Not HasNullValue(mc, cell) Then selectedItems.Add(listItm.Id) Else selectedItems.Remove(listItm.Id)
-        ElseIf mc.Column.FalseValues.Contains("{any}") Then
+        ElseIf mc.Column.FalseValues.Contains(Mapping.Column.ANY_VALUE) Then
             If HasNullValue(mc, cell) Then selectedItems.Add(listItm.Id) Else selectedItems.Remove(listItm.Id)
         Else
             If HasNullValue(mc, cell) Then
-                If mc.Column.TrueValues.Contains("{null}") Then
+                If mc.Column.TrueValues.Contains(Mapping.Column.NULL_VALUE) Then
                     selectedItems.Add(listItm.Id)
-                ElseIf mc.Column.FalseValues.Contains("{null}") Then
+                ElseIf mc.Column.FalseValues.Contains(Mapping.Column.NULL_VALUE) Then
                     selectedItems.Remove(listItm.Id)
                 Else
                     OnError(mc, col, cell, "Unexpected null value.")

@@ -84,7 +84,7 @@ Namespace Services
                     If template Is Nothing Then
                         Throw New ServiceException(IWorkbookService.Error.TemplateNotFound, "Template not found.")
                     End If
-                    Dim tempDir As String = Path.Combine(ImpexServer.GetWorkDirectory(5), "Templates")
+                    Dim tempDir As String = Path.Combine(ImpexServer.GetWorkDirectory(IWorkbookService.Error.InvalidWorkDirectory), "Templates")
                     ' Each call writes to a fresh GUID-named file, so concurrent requests for the
                     ' same template never overwrite each other's copy. The file has no extension;
                     ' callers get the real name from FileName.

@@ -16,7 +16,7 @@ Public NotInheritable Class WorkbookReader
     ''' <summary>
     ''' The logger for this class.
     ''' </summary>
-    Private Shared ReadOnly Log As Jade.Logging.ILog = Jade.Logging.LogManager.GetLogger(GetType(Impex.Server.WorkbookReader))
+    Private Shared ReadOnly Log As Jade.Logging.ILog = Jade.Logging.LogManager.GetLogger(GetType(WorkbookReader))
 
     ''' <summary>
     ''' The license is applied once per AppDomain, before any Workbook is created by this class.

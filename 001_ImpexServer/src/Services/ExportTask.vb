@@ -388,7 +388,7 @@ Namespace Services
             AddInfo(My.Resources.EXPORT_LOAD_TEMPLATE)
             SetAction(My.Resources.EXPORT_LOAD_TEMPLATE)
             ' The template is looked up under "template" by the request's file type name.
-            Dim file As Plugins.PluginFile = Plugins.PluginFile.Load(Me.PluginID, "template", req.FileType.ToString())
+            Dim file As Plugins.PluginFile = Plugins.PluginFile.Load(Me.PluginID, "template", req.FileType)
             If file Is Nothing Then Throw New MappingException(My.Resources.EXPORT_NO_TEMPLATE)
             Me.Reader = New WorkbookReader(file.FileName, file.GetContent())
             AddInfo("Using {0} ...", file.FileName)

@@ -489,7 +489,7 @@ Friend NotInheritable Class ImportTask
             'If the cell type is Text, then we need to remove the unformatted value.
             'See the remarks here: https://docs.aspose.com/cells/net/filtering-cells-from-a-worksheet/
             Dim str = cell.StringValueWithoutFormat
-            Dim int = CInt(Nothing)
+            Dim int As Integer
             ' The default Integer style allows surrounding spaces and a leading sign only. So
             ' "1,000", "1.0" and values beyond the Int32 range are reported as invalid, not
             ' rounded or truncated.
@@ -515,7 +515,7 @@ Friend NotInheritable Class ImportTask
             'If the cell type is Text, then we need to remove the unformatted value.
             'See the remarks here: https://docs.aspose.com/cells/net/filtering-cells-from-a-worksheet/
             Dim str = cell.StringValueWithoutFormat
-            Dim int = CLng(Nothing)
+            Dim int As Long
             ' The same rules as ImportInt32 apply, with the Int64 range.
             If Not Long.TryParse(str, int) Then
                 OnError(mc, col, cell, My.Resources.IMPORT_INVALID_INT64, str)
@@ -548,7 +548,7 @@ Friend NotInheritable Class ImportTask
         If Not mc.Column.Depth.HasValue Then
             'Set, but don't check errors (no depth set assumes consistent source).
             dao.SetObject(col.Id, val)
-        ElseIf mc.Column.ErrorMode <> Server.Mapping.ErrorMode.Ignore Then
+        ElseIf mc.Column.ErrorMode <> Mapping.ErrorMode.Ignore Then
             'Compare, assuming there is a value in the database.
             CompareValues(mc, col, cell, val, GetString(dao, col))
         End If
@@ -558,7 +558,7 @@ Friend NotInheritable Class ImportTask
         'Only fixed depth columns are supported for multi-select lists.
         'And only individual values set, not the entire collection.
         If Not mc.Column.Depth.HasValue Then
-            Dim mslCol = DirectCast(col, ProspectDirector.Core.Extensions.MultiSelectListColumn)
+            Dim mslCol = DirectCast(col, MultiSelectListColumn)
             ' A mapping item names one list entry, and the cell toggles just that entry. Without
             ' an item, the cell holds the whole selection as separated text.
             If Not String.IsNullOrWhiteSpace(mc.Item) Then
@@ -657,7 +657,6 @@ Friend NotInheritable Class ImportTask
 
             'Find the value in the list.
             Dim lst = DirectCast(col, SingleSelectListColumn)
-            Dim lstId = lst.SelectionList.Id
             For Each itm In lst.SelectionList.Items
                 Dim itmVal = GetListItemValue(mc, itm)
                 ' Matching is ordinal and case-sensitive and takes the first item with that text.

@@ -278,7 +278,7 @@ Friend NotInheritable Class ManageService
         ' Line info is kept so schema errors can report a line number.
         Dim doc = XDocument.Parse(content, LoadOptions.SetLineInfo)
         Dim ovr = New MappingOverrides(doc)
-        ovr.Validate(New ValidationEventHandler(AddressOf ValidationHandler))
+        ovr.Validate(AddressOf ValidationHandler)
       Catch sex As ServiceException
         Throw
       Catch ex As Exception

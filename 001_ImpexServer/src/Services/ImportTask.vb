@@ -865,12 +865,12 @@ Friend NotInheritable Class ImportTask
 
         If Not String.IsNullOrWhiteSpace(req.FolderID) Then
             'The filename (minus extension) is also used as the folder name.
-            Dim sfro = GetFolder(req.FolderID)
-            If sfro IsNot Nothing Then
+            Dim folder = GetFolder(req.FolderID)
+            If folder IsNot Nothing Then
                 'Find the file reference link that we are replacing (if any).
-                Dim oldSpreadsheet = efile.GetMetadataXML()
-                If oldSpreadsheet Is Nothing Then
-                    oldSpreadsheet = XDocument.Parse("<metadata/>")
+                Dim metadata = efile.GetMetadataXML()
+                If metadata Is Nothing Then
+                    metadata = XDocument.Parse("<metadata/>")
                 End If
 
                 'Get the document type for spreadsheets.
@@ -889,7 +889,7 @@ Friend NotInheritable Class ImportTask
                     dt = If(Me.Entity.Type.DefaultDocType, DocumentType.LoadDefault())
                 End If
 
-                Dim file = GetFile(oldSpreadsheet)
+                Dim file = GetFile(metadata)
                 ' The earlier file is reused only while its status is Display. Otherwise a new
                 ' file is added and its ID written back to the metadata, so the next import finds
                 ' it.
@@ -899,13 +899,13 @@ Friend NotInheritable Class ImportTask
                     ' This falls back to the path only when FileName is Nothing.
                     file.Rename(If(req.FileName, req.FilePath))
                 Else
-                    Dim so = FileRepository.Load()
+                    Dim repository = FileRepository.Load()
                     ' ChangeExtension with Nothing strips the extension, so "Budget.xlsx" becomes
                     ' the file name "Budget".
                     Dim name = IO.Path.ChangeExtension(req.FileName, Nothing)
-                    file = so.AddFile(name, Entity, sfro, dt, req.FilePath)
-                    oldSpreadsheet.Root.@file = file.Id.ToString()
-                    efile.SetMetadataXML(oldSpreadsheet)
+                    file = repository.AddFile(name, Entity, folder, dt, req.FilePath)
+                    metadata.Root.@file = file.Id.ToString()
+                    efile.SetMetadataXML(metadata)
                 End If
             End If
         End If
